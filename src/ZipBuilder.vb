@@ -36,7 +36,7 @@ Public Class ZipBuilder
 
     Private m_Buffer() As Byte
 
-    Private m_Crc32 As New SharpZipLib.Checksums.Crc32
+    Private m_Crc32 As New SharpZipLib.Checksum.Crc32
 
     Private m_ZipFileStream As FileStream
 
@@ -123,7 +123,7 @@ Public Class ZipBuilder
                     End If
 
                     andersemParts += cnt
-                    m_Crc32.Update(m_Buffer, 0, cnt)
+                    m_Crc32.Update(New ArraySegment(Of Byte)(m_Buffer, 0, cnt))
 
                     itemZEntry.Crc = m_Crc32.Value
                     m_OutputStream.Write(Me.m_Buffer, 0, cnt)
