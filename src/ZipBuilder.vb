@@ -47,7 +47,8 @@ Public Class ZipBuilder
 #Region "Public Constructors"
 
     Public Sub New()
-
+        m_Directories = New ArrayList
+        m_Files = New ArrayList
     End Sub
 
     ''' <summary>
@@ -58,6 +59,7 @@ Public Class ZipBuilder
         m_ArchivePath = archivePath
         m_Password = password
         m_CompressionLevel = compressionLevel
+        m_Overwrite = overwrite
 
         If Not m_Overwrite Then
             If File.Exists(archivePath) Then Throw New ApplicationException(String.Format("文件：{0}已经存在", archivePath))

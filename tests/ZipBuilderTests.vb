@@ -76,4 +76,29 @@ Public Class ZipBuilderTests
         Assert.Throws(Of ArgumentException)(Sub() ZipBuilder.DecompressZipFile(New FileInfo(Path.Combine(m_Root, "none.zip")), New DirectoryInfo(m_Root), Nothing))
     End Sub
 
+    <Fact>
+    Public Sub LoadListsAnArchivesEntries()
+        Dim archive As String = MakeArchive("pw")
+        Dim zip As New ZipBuilder()
+        zip.Load(archive, "pw")
+
+        Assert.Equal(2, zip.FileCount)
+        Assert.Equal(1, zip.DirectoryCount)
+        Assert.Equal(8, zip.TotalSize)
+        Assert.Throws(Of ApplicationException)(Sub() zip.Load(Path.Combine(m_Root, "none.zip"), Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub AnExistingArchiveIsReplacedOnlyWithOverwrite()
+        Dim archive As String = MakeArchive(Nothing)
+        Dim before() As Byte = File.ReadAllBytes(archive)
+
+        Assert.Throws(Of ApplicationException)(Function() New ZipBuilder(archive, Nothing, 5, False))
+        Assert.Equal(before, File.ReadAllBytes(archive))
+
+        Dim zip As New ZipBuilder(archive, Nothing, 5, True)
+        zip.Close()
+        Assert.NotEqual(before, File.ReadAllBytes(archive))
+    End Sub
+
 End Class
