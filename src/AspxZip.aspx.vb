@@ -123,7 +123,7 @@ Public Class AspxZip
 			totalSize = CInt(zipArchive.TotalSize / 1024)
 			sizeZipped = CInt(sizeZipped / 1024)
 			elapsed = timeEnd.Subtract(timeStart).TotalMilliseconds()
-			zipSpeed = CInt(totalSize / elapsed * 1000)
+			zipSpeed = CInt(totalSize / Math.Max(elapsed, 1) * 1000)
 
 			statusTxt = "压缩操作成功完成。压缩数据统计：<hr width=""80%"">文件数：" + fileCount.ToString + " 个<br>文件夹数：" + dirCount.ToString + " 个<br>总文件大小：" + totalSize.ToString + " KB <br>生成压缩文件大小：" + sizeZipped.ToString + " KB <br>总执行时间：" + GetElapsedTime(elapsed) + " <br>压缩速度：" + zipSpeed.ToString + " KB/s"
 		Catch ex As Exception
@@ -185,7 +185,7 @@ Public Class AspxZip
 			m_TotalSize = CInt(m_TotalSize / 1024)
 			sizeZipped = CInt(sizeZipped / 1024)
 			elapsed = timeEnd.Subtract(timeStart).TotalMilliseconds()
-			decompSpeed = CInt(m_TotalSize / elapsed * 1000)
+			decompSpeed = CInt(m_TotalSize / Math.Max(elapsed, 1) * 1000)
 
 			statusTxt = "解压操作完成。解压统计：<hr width=""80%"" />压缩文件：" + fiSource.FullName + "<br>解压路径：" + diExtract.FullName + " <br>压缩文件大小：" + sizeZipped.ToString + " KB <br>解压后文件总大小：" + m_TotalSize.ToString + " KB <br>总执行时间：" + GetElapsedTime(elapsed) + " <br>解压速度：" + decompSpeed.ToString + " KB/s"
 		Catch ex As Exception

@@ -10,7 +10,7 @@ Public Class Utility
 
         Dim virtualPath As String
 
-        virtualPath = path.Replace("/", "\")
+        virtualPath = path.Replace("/", IO.Path.DirectorySeparatorChar)
 
         If Not path Is Nothing Then
             If path.Length > 2 AndAlso virtualPath.Substring(1, 2) = ":\" OrElse virtualPath.StartsWith("\\") Then
