@@ -226,7 +226,7 @@ Public Class ZipBuilder
         End If
 
         If path2Make.ToLower.StartsWith(m_BasePath.ToLower) Then
-            Return path2Make.Substring(m_BasePath.Length + 1)
+            Return path2Make.Substring(m_BasePath.TrimEnd(Path.DirectorySeparatorChar).Length + 1)
         Else
             Return Path.GetFileName(path2Make)
         End If
@@ -271,6 +271,7 @@ Public Class ZipBuilder
             Throw ex
         Finally
             Me.m_InputStream.Close()
+            Me.m_InputStream = Nothing
         End Try
     End Sub
 
@@ -370,6 +371,7 @@ Public Class ZipBuilder
         Catch ex As Exception
             Throw ex
         Finally
+            If outFile IsNot Nothing Then outFile.Close()
             zInput.Close()
         End Try
     End Function

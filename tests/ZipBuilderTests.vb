@@ -45,6 +45,27 @@ Public Class ZipBuilderTests
         Assert.True(Directory.Exists(Path.Combine(out.FullName, "docs", "empty")))
     End Sub
 
+    ' A folder directly under a drive root has a base that ends in a separator.
+    <Fact>
+    Public Sub ABaseEndingInASeparatorKeepsWholeEntryNames()
+        Dim archive As String = Path.Combine(m_Root, "root.zip")
+        Dim zip As New ZipBuilder(archive)
+        zip.BasePath = m_Root & Path.DirectorySeparatorChar
+        zip.AddDirectory(MakeFolder())
+        zip.Close()
+        Dim listed As New ZipBuilder()
+        listed.Load(archive, Nothing)
+        Assert.Equal("docs/a.txt", listed.Files(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub AWrongPasswordLeavesNoFileOpen()
+        Dim archive As New FileInfo(MakeArchive("pw"))
+        Dim out As New DirectoryInfo(Path.Combine(m_Root, "out"))
+        Assert.ThrowsAny(Of Exception)(Function() ZipBuilder.DecompressZipFile(archive, out, "bad"))
+        Assert.Equal(8, ZipBuilder.DecompressZipFile(archive, out, "pw", True))
+    End Sub
+
     <Fact>
     Public Sub UnpackingKeepsExistingFilesUnlessOverwrite()
         Dim archive As New FileInfo(MakeArchive(Nothing))
@@ -85,6 +106,8 @@ Public Class ZipBuilderTests
         Assert.Equal(2, zip.FileCount)
         Assert.Equal(1, zip.DirectoryCount)
         Assert.Equal(8, zip.TotalSize)
+        zip.Load()
+        Assert.Equal(4, zip.FileCount)
         Assert.Throws(Of ApplicationException)(Sub() zip.Load(Path.Combine(m_Root, "none.zip"), Nothing))
     End Sub
 
