@@ -40,6 +40,8 @@
         <p>确认密码：<asp:TextBox ID="txtCfmPassword" runat="server" TextMode="Password" />
             <asp:CompareValidator ID="cmpCrmValidator" runat="server" ControlToValidate="txtCfmPassword" ControlToCompare="txtPassword" ErrorMessage="两次输入的密码不一致" /></p>
         <p><asp:Button ID="btnZipFiles" runat="server" Text="压 缩" OnClick="BtnZipFiles_Click" /></p>
+        <p><asp:Label ID="lblSatus" runat="server" Text="压缩状态：" />
+            <asp:Label ID="lblCompressStatus" runat="server" /></p>
     </asp:Panel>
 
     <asp:Panel ID="panelUnzip" runat="server">
@@ -51,6 +53,8 @@
         <p><asp:CheckBox ID="chkUnzipOverwrite" runat="server" Text="覆盖已有的文件夹" /></p>
         <p>密码：<asp:TextBox ID="txtExtractPassword" runat="server" TextMode="Password" /></p>
         <p><asp:Button ID="btnUnzip" runat="server" Text="解 压" /></p>
+        <p><asp:Label ID="lblSatus_d" runat="server" Text="解压状态：" />
+            <asp:Label ID="lblDecompressStatus" runat="server" /></p>
     </asp:Panel>
 
     <asp:Panel ID="panelAbout" runat="server">
@@ -63,11 +67,6 @@
         <h2>注册</h2>
     </asp:Panel>
 
-    <asp:Label ID="lblSatus" runat="server" Text="压缩状态：" />
-    <asp:Label ID="lblCompressStatus" runat="server" />
-    <br />
-    <asp:Label ID="lblSatus_d" runat="server" Text="解压状态：" />
-    <asp:Label ID="lblDecompressStatus" runat="server" />
 </form>
 </body>
 </html>

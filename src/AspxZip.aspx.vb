@@ -111,8 +111,11 @@ Public Class AspxZip
 		Try
 			timeStart = Date.Now
 			zipArchive = New ZipBuilder(archivePath, password, compressLvl, chkZipOverwrite.Checked)
-			zipArchive.AddDirectory(srcDir)
-			zipArchive.Close()
+			Try
+				zipArchive.AddDirectory(srcDir)
+			Finally
+				zipArchive.Close()
+			End Try
 
 			timeEnd = Date.Now
 			Dim fi As New IO.FileInfo(archivePath)
@@ -252,7 +255,7 @@ Public Class AspxZip
 				lblCompressStatus.Text = "<strong>输入你要压缩的文件夹然后点击上面的[ 压 缩 ]按钮</strong>"
 			Case "btnPanelUnzip"
 				Me.panelUnzip.Visible = True
-				lblCompressStatus.Text = "<strong>输入你要解压的压缩文件路径然后按上面的[ 解 压 ]按钮</strong>"
+				lblDecompressStatus.Text = "<strong>输入你要解压的压缩文件路径然后按上面的[ 解 压 ]按钮</strong>"
 			Case "btnPanelAbout"
 				Me.panelAbout.Visible = True
 				lblVersion.Text = appVersion
