@@ -101,7 +101,7 @@ Public Class ZipBuilder
             Dim infile As FileStream
 
             Dim cnt As Int32
-            Dim andersemParts As Int32
+            Dim bytesRead As Int32
 
             Try
                 infile = File.OpenRead(filePath)
@@ -124,7 +124,7 @@ Public Class ZipBuilder
                         Exit While
                     End If
 
-                    andersemParts += cnt
+                    bytesRead += cnt
                     m_Crc32.Update(New ArraySegment(Of Byte)(m_Buffer, 0, cnt))
 
                     itemZEntry.Crc = m_Crc32.Value
